@@ -173,7 +173,7 @@ Public Class StReports
 
         sqlCmd = "SELECT a.TransactionStatusID,b.OtherFoodName,b.OrderStatusID,b.ProductSetType,b.VATType, p.ProductCode,p.ProductName" & _
         ", pd.ProductDeptName,pg.ProductGroupName,pg.ProductGroupCode,pd.ProductDeptCode,g1.GroupOrdering,d1.DeptOrdering,SUM(b.Amount) AS Amount,SUM(c.TotalPrice) AS TotalPrice,SUM(IF(b.ProductSetType>=0,c.TotalRetailPrice,IF(b.ProductSetType=-4,c.SalePrice,0))) AS TotalRetailPrice,SUM(SalePrice) AS SalePrice, SUM(c.MemberDiscount) AS MemberDiscount, SUM(c.StaffDiscount) AS StaffDiscount, SUM(c.CouponDiscount) AS CouponDiscount, SUM(c.VoucherDiscount) AS VoucherDiscount, SUM(c.OtherPercentDiscount) AS OtherPercentDiscount, SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount, SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & _
-        " FROM ordertransaction" & ShopCode & " a, orderdetail" & ShopCode & " b , orderdiscountdetail" & ShopCode & " c" & _
+        " FROM (ordertransaction" & ShopCode & " a, orderdetail" & ShopCode & " b , orderdiscountdetail" & ShopCode & " c)" & _
         " left outer join DummyProducts_" & TempTableExt & " dp ON c.OrderDetailID=dp.OrderDetailID AND c.TransactionID=dp.TransactionID AND a.ComputerID=dp.ComputerID" & _
         " left outer join Products p ON dp.NewProductID=p.ProductID" & _
         " left outer join ProductDept pd ON p.ProductDeptID=pd.ProductDeptID" & _
@@ -335,7 +335,7 @@ Public Class StReports
                     ", SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount" & _
                     ", SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & _
                     ", SUM(IF(b.VATType=2,Round(a.TransactionExcludeVAT,2)*c.SalePrice/f.TotalProductSale,0)) AS ProductExcludeVAT" & _
-                    " FROM ordertransaction" & ShopCode & " a, orderdetail" & ShopCode & " b , orderdiscountdetail" & ShopCode & " c , DummySaleReport f, DummySaleBeforeVAT aa" & _
+                    " FROM (ordertransaction" & ShopCode & " a, orderdetail" & ShopCode & " b , orderdiscountdetail" & ShopCode & " c , DummySaleReport f, DummySaleBeforeVAT aa)" & _
                     " left outer join dummyservicecharge bb ON a.TransactionID=bb.TransactionID AND a.ComputerID=bb.ComputerID" & _
                     " left outer join DummyProducts dp ON b.OrderDetailID=dp.OrderDetailID AND b.TransactionID=dp.TransactionID AND b.ComputerID=dp.ComputerID" & _
                     " left outer join Products p ON dp.NewProductID=p.ProductID" & _
@@ -371,7 +371,7 @@ Public Class StReports
                     ", SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount" & _
                     ", SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & _
                     ", SUM(IF(b.VATType=2,Round(a.TransactionExcludeVAT,2)*c.SalePrice/f.TotalProductSale,0)) AS ProductExcludeVAT" & _
-                    " FROM ordertransaction" & ShopCode & " a, orderdetail" & ShopCode & " b , orderdiscountdetail" & ShopCode & " c , DummySaleReport f, DummySaleBeforeVAT aa" & _
+                    " FROM (ordertransaction" & ShopCode & " a, orderdetail" & ShopCode & " b , orderdiscountdetail" & ShopCode & " c , DummySaleReport f, DummySaleBeforeVAT aa)" & _
                     " left outer join dummyservicecharge bb ON a.TransactionID=bb.TransactionID AND a.ComputerID=bb.ComputerID" & _
                     " left outer join DummyProducts dp ON b.OrderDetailID=dp.OrderDetailID AND b.TransactionID=dp.TransactionID AND b.ComputerID=dp.ComputerID" & _
                     " left outer join Products p ON dp.NewProductID=p.ProductID" & _
@@ -570,7 +570,7 @@ Public Class StReports
                 ",  SUM(IF(b.VATType=1 , IF(a.TransactionVAT = 0, c.SalePrice-(c.SalePrice*a.OtherAmountDiscount/f.TotalProductSale),(c.SalePrice-(Round(a.TransactionVAT,2)-Round(a.TransactionExcludeVAT,2)-Round(ServiceChargeVAT,2))*c.SalePrice/f.TotalProductSale)-(c.SalePrice*a.OtherAmountDiscount/f.TotalProductSale)), IF(b.VATType=2 and a.TransactionVAT=0,c.SalePrice+(Round(a.TransactionExcludeVAT,2)*c.SalePrice/f.TotalProductSale)-(c.SalePrice*a.OtherAmountDiscount/f.TotalProductSale),c.SalePrice-(c.SalePrice*a.OtherAmountDiscount/f.TotalProductSale)))) AS SalePriceBeforeVAT" & _
                 ", SUM(IF(b.VATType=1, IF(a.TransactionVAT = 0, 0, (Round(a.TransactionVAT,2)-Round(a.TransactionExcludeVAT,2)-Round(ServiceChargeVAT,2))*c.SalePrice/f.TotalProductSale), IF(b.VATType=2,IF(a.TransactionVAT = 0, 0, Round(a.TransactionExcludeVAT,2)*c.SalePrice/f.TotalProductSale),0))) AS ProductVAT" & _
                 ", SUM(c.SalePrice*a.OtherAmountDiscount/f.TotalProductSale) AS CompensateOtherDiscount, SUM(c.MemberDiscount) AS MemberDiscount, SUM(c.StaffDiscount) AS StaffDiscount, SUM(c.CouponDiscount) AS CouponDiscount, SUM(c.VoucherDiscount) AS VoucherDiscount, SUM(c.OtherPercentDiscount) AS OtherPercentDiscount, SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount, SUM(c.PricePromotionDiscount) AS PricePromotionDiscount, SUM(IF(b.VATType=2,Round(a.TransactionExcludeVAT,2)*c.SalePrice/f.TotalProductSale,0)) AS ProductExcludeVAT" & _
-                " FROM ordertransaction" & ShopCode & " a, orderdetail" & ShopCode & " b , orderdiscountdetail" & ShopCode & " c , DummySaleReport f" & _
+                " FROM (ordertransaction" & ShopCode & " a, orderdetail" & ShopCode & " b , orderdiscountdetail" & ShopCode & " c , DummySaleReport f)" & _
                 " left outer join DummyProducts dp ON b.OrderDetailID=dp.OrderDetailID AND b.TransactionID=dp.TransactionID AND b.ComputerID=dp.ComputerID" & _
                 " left outer join Products p ON dp.NewProductID=p.ProductID" & _
                 " left outer join ProductDept pd ON p.ProductDeptID=pd.ProductDeptID" & _
@@ -726,8 +726,8 @@ Public Class StReports
 
         objDB.sqlExecute("insert into DummyProducts " & sqlCmd, objCnn)
 
-        sqlCmd = "SELECT " & SelectString & ",SUM(b.Amount) As TotalQty,SUM(SalePrice) As TotalSale FROM ordertransaction a, orderdetail b" & _
-        " , orderdiscountdetail c" & _
+        sqlCmd = "SELECT " & SelectString & ",SUM(b.Amount) As TotalQty,SUM(SalePrice) As TotalSale FROM (ordertransaction a, orderdetail b" & _
+        " , orderdiscountdetail c)" & _
         " left outer join DummyProducts dp ON b.OrderDetailID=dp.OrderDetailID AND b.TransactionID=dp.TransactionID AND b.ComputerID=dp.ComputerID" & _
         " left outer join Products p ON dp.NewProductID=p.ProductID" & _
         " left outer join ProductDept pd ON p.ProductDeptID=pd.ProductDeptID" & _
@@ -831,6 +831,7 @@ Public Class StReports
 
         GroupingByReport(a, ExtraCondition, gSelect, gGroupBy, gOrderBy, objCnn)
 
+        grandTotal = 0
         TotalSale = 0
         grandTotalQty = 0
         returnData = objDB.List("select PID As ProductID, PCode As ProductCode, PName As ProductName, TotalQty, TotalSale from DummyOutput ", objCnn)

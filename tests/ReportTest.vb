@@ -3,11 +3,13 @@ Imports POSMySQL
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 'Each test starts on a fresh database made from db/schema.sql, with two shops, two product groups
-'(Food: department Rice with Fried Rice; Drink: department Tea with Green Tea) and two pay types (Cash, Card).
+'(Food: departments Rice with Fried Rice and Noodle with Pad Thai; Drink: department Tea with Green Tea)
+'and two pay types (Cash, Card).
 Public MustInherit Class ReportTest
     Implements IDisposable
 
     Protected Const FriedRice As Integer = 100
+    Protected Const PadThai As Integer = 110
     Protected Const GreenTea As Integer = 200
     Protected Const Cash As Integer = 1
     Protected Const Card As Integer = 2
@@ -27,8 +29,8 @@ Public MustInherit Class ReportTest
         Next
         Exec("insert into ProductLevel (ProductLevelID) values (1),(2)")
         Exec("insert into ProductGroup values (1,'G1','Food'),(2,'G2','Drink')")
-        Exec("insert into ProductDept values (10,1,'D10','Rice'),(20,2,'D20','Tea')")
-        Exec("insert into Products (ProductID,ProductDeptID,ProductCode,ProductName) values (?,10,'P100','Fried Rice'),(?,20,'P200','Green Tea')", FriedRice, GreenTea)
+        Exec("insert into ProductDept values (10,1,'D10','Rice'),(11,1,'D11','Noodle'),(20,2,'D20','Tea')")
+        Exec("insert into Products (ProductID,ProductDeptID,ProductCode,ProductName) values (?,10,'P100','Fried Rice'),(?,11,'P110','Pad Thai'),(?,20,'P200','Green Tea')", FriedRice, PadThai, GreenTea)
         Exec("insert into PayType (TypeID,PayType) values (?,'Cash'),(?,'Card')", Cash, Card)
     End Sub
 
@@ -52,6 +54,11 @@ Public MustInherit Class ReportTest
             Exec("insert into PayDetail (TransactionID,ComputerID,PayTypeID,Amount,PaymentVAT) values (?,1,?,?,?)", TransactionID, Payments(i, 0), Payments(i, 1), Payments(i, 1) * 7 / 107)
         Next
     End Sub
+
+    'The given columns of each row, numbers with two decimals: "Rice 2.00|Tea 1.00"
+    Protected Shared Function Rows(ByVal dt As DataTable, ByVal ParamArray Columns() As String) As String
+        Return String.Join("|", dt.Rows.Cast(Of DataRow).Select(Function(dr) String.Join(" ", Columns.Select(Function(c) If(TypeOf dr(c) Is String, dr(c), Format(dr(c), "0.00"))))))
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Cnn.Close()
