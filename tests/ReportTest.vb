@@ -60,6 +60,11 @@ Public MustInherit Class ReportTest
         Return String.Join("|", dt.Rows.Cast(Of DataRow).Select(Function(dr) String.Join(" ", Columns.Select(Function(c) If(TypeOf dr(c) Is String, dr(c), Format(dr(c), "0.00"))))))
     End Function
 
+    'The text of an HTML report, a row between bars and its cells split by spaces: "|Cash 20.00|"
+    Protected Shared Function Text(ByVal Html As String) As String
+        Return Regex.Replace(Regex.Replace(Html, "</td><td[^>]*>", " "), "(<[^>]+>)+", "|")
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Cnn.Close()
     End Sub

@@ -8,8 +8,8 @@ Public Class ServiceChargeSummaryTest
 
         Dim Html As String = Reports.ServiceChargeSummary("gray", "admin", 0, "'2026-12-01'", "'2026-12-03'", Cnn)
 
-        Assert.Contains(">Cash</td><td class=""smallText"" align=""right"">20.00</td><td class=""smallText"" align=""right"">66.67%", Html)
-        Assert.Contains(">Card</td><td class=""smallText"" align=""right"">10.00</td><td class=""smallText"" align=""right"">33.33%", Html)
-        Assert.Contains(">Total</td><td class=""smallText"" align=""right"">30.00</td>", Html)
+        Assert.Contains("|Cash 20.00 66.67%|", Text(Html))
+        Assert.Contains("|Card 10.00 33.33%|", Text(Html))
+        Assert.Contains("|Total 30.00 100.00%|", Text(Html))
     End Sub
 End Class

@@ -14,28 +14,22 @@ Namespace POSControl
         End Function
 
         Public Sub SaleReportByProduct(ByRef outputString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByVal ShowSummary As Boolean, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal ShopID As Integer, ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal ProductData As DataTable, ByVal PaymentData As DataTable, ByVal PayByCreditMoney As DataTable, ByVal objCnn As Odbc.OdbcConnection)
-            Dim i As Integer
-            ProductReport(outputString, grandTotal, False, ShowSummary, GrayBGColor, AdminBGColor, ProductData, PaymentData, PayByCreditMoney)
-            VATTotal = 0
-            For i = 0 To PaymentData.Rows.Count - 1
-                VATTotal = VATTotal + PaymentData.Rows(i)("TotalVAT")
-            Next
+            ProductReport(outputString, grandTotal, VATTotal, False, ShowSummary, GrayBGColor, AdminBGColor, ProductData, PaymentData, PayByCreditMoney)
         End Sub
 
-        'Rows carry SalePriceBeforeVAT and ProductVAT in place of SalePrice
         Public Sub SaleReportByProductByTime(ByRef outputString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByVal ShowSummary As Boolean, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal ShopID As Integer, ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal ProductData As DataTable, ByVal PaymentData As DataTable, ByVal PayByCreditMoney As DataTable, ByVal objCnn As Odbc.OdbcConnection)
-            VATTotal = ProductReport(outputString, grandTotal, True, ShowSummary, GrayBGColor, AdminBGColor, ProductData, PaymentData, PayByCreditMoney)
+            ProductReport(outputString, grandTotal, VATTotal, True, ShowSummary, GrayBGColor, AdminBGColor, ProductData, PaymentData, PayByCreditMoney)
         End Sub
 
-        'Returns the total of ProductVAT when ByVAT
-        Private Function ProductReport(ByRef outputString As String, ByRef grandTotal As Double, ByVal ByVAT As Boolean, ByVal ShowSummary As Boolean, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal ProductData As DataTable, ByVal PaymentData As DataTable, ByVal PayByCreditMoney As DataTable) As Double
+        'ByVAT: the rows carry SalePriceBeforeVAT and ProductVAT in place of SalePrice
+        Private Sub ProductReport(ByRef outputString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByVal ByVAT As Boolean, ByVal ShowSummary As Boolean, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal ProductData As DataTable, ByVal PaymentData As DataTable, ByVal PayByCreditMoney As DataTable)
             Dim Heads() As String = {"Product Group", "Department", "Code", "Product", "Qty", "Price", "Discount", "Sale"}
             If (ByVAT) Then
                 Heads = {"Product Group", "Department", "Code", "Product", "Qty", "Price", "Discount", "Before VAT", "VAT", "Sale"}
             End If
             Dim Totals(Heads.Length - 5) As Double
             Dim Values() As Double
-            Dim Cells() As String
+            Dim Cells As List(Of String)
             Dim dr As DataRow
             Dim i, j As Integer
             Dim ProductName As Object
@@ -55,18 +49,28 @@ Namespace POSControl
                 If IsDBNull(ProductName) Then
                     ProductName = dr("OtherFoodName")
                 End If
-                Cells = {dr("ProductGroupName") & "", dr("ProductDeptName") & "", dr("ProductCode") & "", ProductName & ""}
+                Cells = New List(Of String) From {dr("ProductGroupName") & "", dr("ProductDeptName") & "", dr("ProductCode") & "", ProductName & ""}
                 For j = 0 To Values.Length - 1
                     Totals(j) = Totals(j) + Values(j)
-                    Cells = Cells.Append(Format(Values(j), "##,##0.00")).ToArray()
+                    Cells.Add(Format(Values(j), "##,##0.00"))
                 Next
                 strHTML = strHTML & Row("", "smallText", "right", Cells)
             Next
-            Cells = {"Total", "", "", ""}
+            Cells = New List(Of String) From {"Total", "", "", ""}
             For j = 0 To Totals.Length - 1
-                Cells = Cells.Append(Format(Totals(j), "##,##0.00")).ToArray()
+                Cells.Add(Format(Totals(j), "##,##0.00"))
             Next
             strHTML = strHTML & Row(GrayBGColor, "smallText", "right", Cells) & "</table>"
+            grandTotal = Totals(Totals.Length - 1)
+
+            VATTotal = 0
+            If (ByVAT) Then
+                VATTotal = Totals(4)
+            Else
+                For i = 0 To PaymentData.Rows.Count - 1
+                    VATTotal = VATTotal + PaymentData.Rows(i)("TotalVAT")
+                Next
+            End If
 
             If (ShowSummary) Then
                 Dim TotalPay As Double = 0
@@ -80,19 +84,14 @@ Namespace POSControl
                 Next
                 strHTML = strHTML & Row(GrayBGColor, "smallText", "right", {"Total", Format(TotalPay, "##,##0.00")}) & "</table>"
             End If
-
             outputString = strHTML
-            grandTotal = Totals(Totals.Length - 1)
-            If (ByVAT) Then
-                ProductReport = Totals(4)
-            End If
-        End Function
+        End Sub
 
         Private Function Discount(ByVal dr As DataRow) As Double
             Discount = dr("MemberDiscount") + dr("StaffDiscount") + dr("CouponDiscount") + dr("VoucherDiscount") + dr("OtherPercentDiscount") + dr("EachProductOtherDiscount") + dr("PricePromotionDiscount")
         End Function
 
-        Private Function Row(ByVal BGColor As String, ByVal CssClass As String, ByVal Align As String, ByVal Cells() As String) As String
+        Private Function Row(ByVal BGColor As String, ByVal CssClass As String, ByVal Align As String, ByVal Cells As IEnumerable(Of String)) As String
             Dim Cell As String
             Row = "<tr bgColor=""" & BGColor & """>"
             For Each Cell In Cells
