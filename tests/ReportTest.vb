@@ -1,5 +1,3 @@
-Imports POSMySQL
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 'Each test starts on a fresh database made from db/schema.sql, with two shops, two product groups
