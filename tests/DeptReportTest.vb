@@ -5,7 +5,7 @@ Public Class DeptReportTest
 
     Public Sub New()
         Sale(1, 1, "2026-12-01 12:00", {{FriedRice, 2, 214}, {PadThai, 1, 107}, {GreenTea, 1, 107}}, {{Cash, 300}, {Card, 128}})
-        Exec("insert into PayByCreditMoney (ShopID,PayDate,PayTypeID,PayAmount) values (1,?,?,50)", #12/1/2026#, Card)
+        Exec("insert into PayByCreditMoney (ShopID,PayDate,PayTypeID,PayAmount) values (?,?,?,?)", 1, #12/1/2026#, Card, 50)
     End Sub
 
     <Fact>

@@ -12,7 +12,7 @@ Public Class ProductReportTest
     <Fact>
     Public Sub ReportsTheProductsAndThePayments()
         Sale(1, 1, "2026-12-01 12:00", {{FriedRice, 2, 214}, {GreenTea, 1, 107}}, {{Cash, 300}, {Card, 21}})
-        Exec("insert into PayByCreditMoney (ShopID,PayDate,PayTypeID,PayAmount) values (1,?,?,50)", #12/1/2026#, Card)
+        Exec("insert into PayByCreditMoney (ShopID,PayDate,PayTypeID,PayAmount) values (?,?,?,?)", 1, #12/1/2026#, Card, 50)
 
         Dim Report As String = SaleReport(1)
 
@@ -39,7 +39,7 @@ Public Class ProductReportTest
     <Fact>
     Public Sub NamesAnItemWithNoProductByItsOtherFoodName()
         Sale(1, 1, "2026-12-01 12:00", {{FriedRice, 1, 100}}, {{Cash, 100}})
-        Exec("update OrderDetail set ProductID=0, OtherFoodName='Special'")
+        Exec("update OrderDetail set ProductID=?, OtherFoodName=?", 0, "Special")
 
         Assert.Contains(" Special 1.00 100.00 0.00 100.00|", SaleReport(1))
     End Sub

@@ -25,11 +25,12 @@ Public MustInherit Class ReportTest
         For Each Statement As String In IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "schema.sql")).Split(";")
             If Statement.Trim() <> "" Then objDB.sqlExecute(Statement, Cnn)
         Next
-        Exec("insert into ProductLevel (ProductLevelID) values (1),(2)")
-        Exec("insert into ProductGroup values (1,'G1','Food'),(2,'G2','Drink')")
-        Exec("insert into ProductDept values (10,1,'D10','Rice'),(11,1,'D11','Noodle'),(20,2,'D20','Tea')")
-        Exec("insert into Products (ProductID,ProductDeptID,ProductCode,ProductName) values (?,10,'P100','Fried Rice'),(?,11,'P110','Pad Thai'),(?,20,'P200','Green Tea')", FriedRice, PadThai, GreenTea)
-        Exec("insert into PayType (TypeID,PayType) values (?,'Cash'),(?,'Card')", Cash, Card)
+        Exec("insert into ProductLevel (ProductLevelID) values (?),(?)", 1, 2)
+        Exec("insert into ProductGroup values (?,?,?),(?,?,?)", 1, "G1", "Food", 2, "G2", "Drink")
+        Exec("insert into ProductDept values (?,?,?,?),(?,?,?,?),(?,?,?,?)", 10, 1, "D10", "Rice", 11, 1, "D11", "Noodle", 20, 2, "D20", "Tea")
+        Exec("insert into Products (ProductID,ProductDeptID,ProductCode,ProductName) values (?,?,?,?),(?,?,?,?),(?,?,?,?)", _
+             FriedRice, 10, "P100", "Fried Rice", PadThai, 11, "P110", "Pad Thai", GreenTea, 20, "P200", "Green Tea")
+        Exec("insert into PayType (TypeID,PayType) values (?,?),(?,?)", Cash, "Cash", Card, "Card")
     End Sub
 
     Protected Sub Exec(ByVal sql As String, ByVal ParamArray Values() As Object)
@@ -42,14 +43,14 @@ Public MustInherit Class ReportTest
         Dim i As Integer
         Dim Total As Double = 0
         For i = 0 To Lines.GetLength(0) - 1
-            Exec("insert into OrderDetail (OrderDetailID,TransactionID,ComputerID,ProductID,Amount,HasServiceCharge) values (?,?,1,?,?,1)", i + 1, TransactionID, Lines(i, 0), Lines(i, 1))
-            Exec("insert into OrderDiscountDetail (OrderDetailID,TransactionID,ComputerID,TotalRetailPrice,TotalPrice,SalePrice) values (?,?,1,?,?,?)", i + 1, TransactionID, Lines(i, 2), Lines(i, 2), Lines(i, 2))
+            Exec("insert into OrderDetail (OrderDetailID,TransactionID,ComputerID,ProductID,Amount,HasServiceCharge) values (?,?,?,?,?,?)", i + 1, TransactionID, 1, Lines(i, 0), Lines(i, 1), 1)
+            Exec("insert into OrderDiscountDetail (OrderDetailID,TransactionID,ComputerID,TotalRetailPrice,TotalPrice,SalePrice) values (?,?,?,?,?,?)", i + 1, TransactionID, 1, Lines(i, 2), Lines(i, 2), Lines(i, 2))
             Total = Total + Lines(i, 2)
         Next
-        Exec("insert into OrderTransaction (TransactionID,ComputerID,ShopID,ReceiptID,SaleDate,OpenTime,TransactionVAT,ServiceCharge,MemberDiscountID) values (?,1,?,?,?,?,?,?,?)", _
-             TransactionID, ShopID, TransactionID, CDate(OpenTime).Date, CDate(OpenTime), Math.Round(Total * 7 / 107, 2), ServiceCharge, MemberID)
+        Exec("insert into OrderTransaction (TransactionID,ComputerID,ShopID,ReceiptID,SaleDate,OpenTime,TransactionVAT,ServiceCharge,MemberDiscountID) values (?,?,?,?,?,?,?,?,?)", _
+             TransactionID, 1, ShopID, TransactionID, CDate(OpenTime).Date, CDate(OpenTime), Math.Round(Total * 7 / 107, 2), ServiceCharge, MemberID)
         For i = 0 To Payments.GetLength(0) - 1
-            Exec("insert into PayDetail (TransactionID,ComputerID,PayTypeID,Amount,PaymentVAT) values (?,1,?,?,?)", TransactionID, Payments(i, 0), Payments(i, 1), Payments(i, 1) * 7 / 107)
+            Exec("insert into PayDetail (TransactionID,ComputerID,PayTypeID,Amount,PaymentVAT) values (?,?,?,?,?)", TransactionID, 1, Payments(i, 0), Payments(i, 1), Payments(i, 1) * 7 / 107)
         Next
     End Sub
 
