@@ -171,7 +171,7 @@ Public Class StReports
         objDB.sqlExecute("create table DummyDeptOrdering_" & TempTableExt & " (DeptOrdering int NOT NULL AUTO_INCREMENT PRIMARY KEY, ProductDeptCode varchar(100))", objCnn)
         objDB.sqlExecute("insert into DummyDeptOrdering_" & TempTableExt & " (ProductDeptCode) select distinct(ProductDeptCode) from ProductDept order by ProductDeptCode", objCnn)
 
-        sqlCmd = "SELECT a.TransactionStatusID,b.OtherFoodName,b.OrderStatusID,b.ProductSetType,b.VATType, p.ProductCode,p.ProductName" & _
+        sqlCmd = "SELECT a.TransactionStatusID,b.OtherFoodName,b.OrderStatusID,b.ProductSetType,b.VATType, p.ProductCode," & ProductNameStr & _
         ", pd.ProductDeptName,pg.ProductGroupName,pg.ProductGroupCode,pd.ProductDeptCode,g1.GroupOrdering,d1.DeptOrdering,SUM(b.Amount) AS Amount,SUM(c.TotalPrice) AS TotalPrice,SUM(IF(b.ProductSetType>=0,c.TotalRetailPrice,IF(b.ProductSetType=-4,c.SalePrice,0))) AS TotalRetailPrice,SUM(SalePrice) AS SalePrice, SUM(c.MemberDiscount) AS MemberDiscount, SUM(c.StaffDiscount) AS StaffDiscount, SUM(c.CouponDiscount) AS CouponDiscount, SUM(c.VoucherDiscount) AS VoucherDiscount, SUM(c.OtherPercentDiscount) AS OtherPercentDiscount, SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount, SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & _
         " FROM (ordertransaction" & ShopCode & " a, orderdetail" & ShopCode & " b , orderdiscountdetail" & ShopCode & " c)" & _
         " left outer join DummyProducts_" & TempTableExt & " dp ON c.OrderDetailID=dp.OrderDetailID AND c.TransactionID=dp.TransactionID AND a.ComputerID=dp.ComputerID" & _

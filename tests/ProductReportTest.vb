@@ -5,8 +5,8 @@ Public Class ProductReportTest
     Private Html As String
     Private grandTotal, VATTotal As Double
 
-    Private Function SaleReport(ByVal ShopID As Integer) As String
-        Return Text(Reports.SaleReports(PayTypeList, Html, grandTotal, VATTotal, Nothing, True, "gray", "admin", 1, 0, False, True, False, 0, "'2026-12-01'", "'2026-12-02'", ShopID, 0, 0, True, False, False, 1, Cnn))
+    Private Function SaleReport(ByVal ShopID As Integer, Optional ByVal ProductNameLang As Integer = 1) As String
+        Return Text(Reports.SaleReports(PayTypeList, Html, grandTotal, VATTotal, Nothing, True, "gray", "admin", 1, 0, False, True, False, 0, "'2026-12-01'", "'2026-12-02'", ShopID, 0, 0, True, False, False, ProductNameLang, Cnn))
     End Function
 
     <Fact>
@@ -42,6 +42,14 @@ Public Class ProductReportTest
         Exec("update OrderDetail set ProductID=?, OtherFoodName=?", 0, "Special")
 
         Assert.Contains(" Special 1.00 100.00 0.00 100.00|", SaleReport(1))
+    End Sub
+
+    <Fact>
+    Public Sub NamesTheProductsInTheSecondLanguageWhenAsked()
+        Sale(1, 1, "2026-12-01 12:00", {{FriedRice, 1, 100}}, {{Cash, 100}})
+        Exec("update Products set ProductName1=? where ProductID=?", "Khao Phat", FriedRice)
+
+        Assert.Contains(" P100 Khao Phat 1.00 ", SaleReport(1, 2))
     End Sub
 
     <Fact>
