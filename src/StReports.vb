@@ -275,7 +275,7 @@ Public Class StReports
                  " AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,-6) AND b.OrderStatusID IN (1,5) " & WhereCriteria & " GROUP BY a.TransactionID,a.ComputerID,b.VATType,NoCustomer"
         objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport", objCnn)
 
-        objDB.sqlExecute("create table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
+        objDB.sqlExecute("create temporary table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
         objDB.sqlExecute("ALTER TABLE DummySaleReport ADD INDEX KeyIndex (TransactionID,ComputerID)", objCnn)
         objDB.sqlExecute("insert into DummySaleReport " & sqlCmd, objCnn)
 
@@ -285,17 +285,17 @@ Public Class StReports
         " FROM ordertransaction" & ShopCode & " a, orderdetail" & ShopCode & " b , orderdiscountdetail" & ShopCode & " c" & _
         " WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID" & _
         " AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,-6) AND b.OrderStatusID IN (1,5) AND a.TransactionStatusID=2 " & AllItemCriteriaByPayDetail
-        objDB.sqlExecute("create table DummySaleBeforeVAT (TransactionID int, ComputerID int, OrderDetailID int, HasServiceCharge int, SaleBeforeVAT decimal(18,6))", objCnn)
+        objDB.sqlExecute("create temporary table DummySaleBeforeVAT (TransactionID int, ComputerID int, OrderDetailID int, HasServiceCharge int, SaleBeforeVAT decimal(18,6))", objCnn)
         objDB.sqlExecute("ALTER TABLE DummySaleBeforeVAT ADD PRIMARY KEY (TransactionID,ComputerID,OrderDetailID)", objCnn)
         objDB.sqlExecute("insert into DummySaleBeforeVAT " & sqlCmd, objCnn)
 
         sqlCmd = "select transactionid,computerid,sum(SaleBeforeVAT) as TotalSaleBeforeVAT from DummySaleBeforeVAT WHERE HasServiceCharge=1 GROUP BY TransactionID,ComputerID"
-        objDB.sqlExecute("create table DummyServiceCharge (TransactionID int, ComputerID int, TotalSaleBeforeVAT decimal(18,6))", objCnn)
+        objDB.sqlExecute("create temporary table DummyServiceCharge (TransactionID int, ComputerID int, TotalSaleBeforeVAT decimal(18,6))", objCnn)
         objDB.sqlExecute("ALTER TABLE DummyServiceCharge ADD PRIMARY KEY (TransactionID,ComputerID)", objCnn)
         objDB.sqlExecute("insert into DummyServiceCharge " & sqlCmd, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyProducts", objCnn)
-        objDB.sqlExecute("create table DummyProducts (OrderDetailID int, TransactionID int, ComputerID int, NewProductID int)", objCnn)
+        objDB.sqlExecute("create temporary table DummyProducts (OrderDetailID int, TransactionID int, ComputerID int, NewProductID int)", objCnn)
         objDB.sqlExecute("ALTER TABLE DummyProducts ADD INDEX KeyIndex (OrderDetailID,TransactionID,ComputerID)", objCnn)
         objDB.sqlExecute("ALTER TABLE DummyProducts ADD INDEX ProductKeyIndex (NewProductID)", objCnn)
 
@@ -351,7 +351,7 @@ Public Class StReports
                     " ORDER BY ProductGroupCode,ProductDeptCode"
         Else
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyReportByGroup", objCnn)
-            objDB.sqlExecute("create table DummyReportByGroup (ProductGroupCode varchar(100),ProductGroupName varchar(200),ProductDeptCode varchar(100),ProductDeptName varchar(200),ServiceCharge decimal(18,4), ServiceChargeVAT decimal(18,4), Amount decimal(18,4), TotalPrice decimal(18,4), TotalRetailPrice decimal(18,4), TotalProductSale decimal(18,4), TransactionIncludeVAT decimal(18,4), SalePriceBeforeVAT decimal(18,4), ProductVAT decimal(18,4), CompensateOtherDiscount decimal(18,4), MemberDiscount decimal(18,4), StaffDiscount decimal(18,4), CouponDiscount decimal(18,4), VoucherDiscount decimal(18,4), OtherPercentDiscount decimal(18,4), EachProductOtherDiscount decimal(18,4), PricePromotionDiscount decimal(18,4), ProductExcludeVAT decimal(18,4))", objCnn)
+            objDB.sqlExecute("create temporary table DummyReportByGroup (ProductGroupCode varchar(100),ProductGroupName varchar(200),ProductDeptCode varchar(100),ProductDeptName varchar(200),ServiceCharge decimal(18,4), ServiceChargeVAT decimal(18,4), Amount decimal(18,4), TotalPrice decimal(18,4), TotalRetailPrice decimal(18,4), TotalProductSale decimal(18,4), TransactionIncludeVAT decimal(18,4), SalePriceBeforeVAT decimal(18,4), ProductVAT decimal(18,4), CompensateOtherDiscount decimal(18,4), MemberDiscount decimal(18,4), StaffDiscount decimal(18,4), CouponDiscount decimal(18,4), VoucherDiscount decimal(18,4), OtherPercentDiscount decimal(18,4), EachProductOtherDiscount decimal(18,4), PricePromotionDiscount decimal(18,4), ProductExcludeVAT decimal(18,4))", objCnn)
             sqlCmd = "SELECT '000' AS ProductGroupCode, 'Summary for Product Group' AS ProductGroupName,IF(pg2.ProductGroupID is not NULL,pg2.ProductGroupCode,pg.ProductGroupCode) AS ProductDeptCode,IF(pg2.ProductGroupID is not NULL,pg2.ProductGroupName,pg.ProductGroupName) AS ProductDeptName" & _
                     ",SUM(IF(b.HasServiceCharge=0,0,aa.SaleBeforeVAT*a.ServiceCharge/bb.TotalSaleBeforeVAT)) AS ServiceCharge" & _
                     ",SUM(IF(b.HasServiceCharge=0,0,aa.SaleBeforeVAT*a.ServiceChargeVAT/bb.TotalSaleBeforeVAT)) AS ServiceChargeVAT" & _
@@ -534,13 +534,13 @@ Public Class StReports
                      " WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID" & _
                      " AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3) " & WhereCriteria & " GROUP BY a.TransactionID,a.ComputerID,b.VATType,NoCustomer"
             objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport", objCnn)
-            objDB.sqlExecute("create table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
+            objDB.sqlExecute("create temporary table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
             objDB.sqlExecute("ALTER TABLE DummySaleReport ADD INDEX KeyIndex (TransactionID,ComputerID)", objCnn)
 
             objDB.sqlExecute("insert into DummySaleReport " & sqlCmd, objCnn)
 
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyProducts", objCnn)
-            objDB.sqlExecute("create table DummyProducts (OrderDetailID int, TransactionID int, ComputerID int, NewProductID int)", objCnn)
+            objDB.sqlExecute("create temporary table DummyProducts (OrderDetailID int, TransactionID int, ComputerID int, NewProductID int)", objCnn)
             objDB.sqlExecute("ALTER TABLE DummyProducts ADD INDEX KeyIndex (OrderDetailID,TransactionID,ComputerID)", objCnn)
             objDB.sqlExecute("ALTER TABLE DummyProducts ADD INDEX ProductKeyIndex (NewProductID)", objCnn)
 
@@ -707,7 +707,7 @@ Public Class StReports
     Public Function GroupingByReport(ByVal AdditionalQuery As String, ByVal ExtraQuery As String, ByVal SelectString As String, ByVal GroupByString As String, ByVal OrderByString As String, ByVal objCnn As Odbc.OdbcConnection) As DataTable
         '===================== Populate prepare data ===============================
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyProducts", objCnn)
-        objDB.sqlExecute("create table DummyProducts (OrderDetailID int, TransactionID int, ComputerID int, NewProductID int)", objCnn)
+        objDB.sqlExecute("create temporary table DummyProducts (OrderDetailID int, TransactionID int, ComputerID int, NewProductID int)", objCnn)
         objDB.sqlExecute("ALTER TABLE DummyProducts ADD INDEX KeyIndex (OrderDetailID,TransactionID,ComputerID)", objCnn)
         objDB.sqlExecute("ALTER TABLE DummyProducts ADD INDEX ProductKeyIndex (NewProductID)", objCnn)
 
@@ -740,7 +740,7 @@ Public Class StReports
         OrderByString
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyOutput", objCnn)
-        objDB.sqlExecute("create table DummyOutput (PName varchar(100), PCode varchar(100), PID int, TotalQty decimal(18,2), TotalSale decimal(18,6))", objCnn)
+        objDB.sqlExecute("create temporary table DummyOutput (PName varchar(100), PCode varchar(100), PID int, TotalQty decimal(18,2), TotalSale decimal(18,6))", objCnn)
         objDB.sqlExecute("insert into DummyOutput " & sqlCmd, objCnn)
     End Function
 
@@ -885,7 +885,7 @@ Public Class StReports
         crit = crit & " AND a.DocType=8 AND a.TransactionStatusID=2 AND a.ReceiptID>0"
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyServiceChargeReport", objCnn)
-        objDB.sqlExecute("create table DummyServiceChargeReport (TransactionID int, ComputerID int, PayAmount decimal(18,4))", objCnn)
+        objDB.sqlExecute("create temporary table DummyServiceChargeReport (TransactionID int, ComputerID int, PayAmount decimal(18,4))", objCnn)
         objDB.sqlExecute("ALTER TABLE DummyServiceChargeReport ADD INDEX KeyIndex (TransactionID,ComputerID)", objCnn)
 
         TotalPayAmount = "select a.TransactionID,a.ComputerID,SUM(b.Amount) As PayAmount From OrderTransaction a, PayDetail b" & _

@@ -23,4 +23,25 @@ Public Class DeptReportTest
 
         Assert.Equal("Summary for Product Group G1 Food 3.00 300.00|Summary for Product Group G2 Drink 1.00 100.00", Rows(dt, "ProductGroupName", "ProductDeptCode", "ProductDeptName", "Amount", "SalePriceBeforeVAT"))
     End Sub
+
+    'A second user runs the report by time on a connection of its own meanwhile
+    <Fact>
+    Public Sub KeepsItsWorkTablesApartFromAReportRunAtTheSameTime()
+        Dim Other As New Odbc.OdbcConnection(CnnString)
+        Dim OtherReports As New SaleReport3.StReports
+        Other.Open()
+        Dim ByTime As Task = Task.Run(Sub()
+                                          Dim PayTypeList As DataTable = Nothing
+                                          Dim grandTotal, VATTotal As Double
+                                          For i As Integer = 1 To 20
+                                              OtherReports.SaleReportsByTime(PayTypeList, "", grandTotal, VATTotal, Nothing, False, "", "", 1, 0, False, True, True, 0, "'2026-12-01'", "'2026-12-02'", "0", "0", "23", "59", 1, 0, 0, False, False, False, 1, Other)
+                                              Assert.Equal(428, grandTotal, 6)
+                                          Next
+                                      End Sub)
+        For i As Integer = 1 To 20
+            ListsTheDepartmentsBeforeVATWithThePayments()
+        Next
+        ByTime.Wait()
+        Other.Close()
+    End Sub
 End Class

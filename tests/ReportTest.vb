@@ -11,12 +11,13 @@ Public MustInherit Class ReportTest
     Protected Const GreenTea As Integer = 200
     Protected Const Cash As Integer = 1
     Protected Const Card As Integer = 2
+    Protected Shared ReadOnly CnnString As String = If(Environment.GetEnvironmentVariable("POS_ODBC"), "Driver={MariaDB Unicode};Server=localhost;Database=salereport3_test;Uid=pos;Pwd=pos")
     Protected ReadOnly Cnn As Odbc.OdbcConnection
     Protected ReadOnly Reports As New SaleReport3.StReports
     Private ReadOnly objDB As New CDBUtil
 
     Protected Sub New()
-        Cnn = New Odbc.OdbcConnection(If(Environment.GetEnvironmentVariable("POS_ODBC"), "Driver={MariaDB Unicode};Server=localhost;Database=salereport3_test;Uid=pos;Pwd=pos"))
+        Cnn = New Odbc.OdbcConnection(CnnString)
         Cnn.Open()
         Dim Name As String = Cnn.Database
         objDB.sqlExecute("DROP DATABASE " & Name, Cnn)
