@@ -617,7 +617,7 @@ Public Class StReports
     ByVal DisplayGraph As Boolean, _
     ByVal LangID As Integer, ByVal MemberIDList As String, ByVal objCnn As Odbc.OdbcConnection) As String
 
-        Dim a As String = ""
+        Dim WhereCriteria As String = ""
         Dim ShopCode As String
         Dim ExtraCondition As String = ""
         Dim i As Integer
@@ -648,11 +648,11 @@ Public Class StReports
         End If
 
         If (ShopID > 0) Then
-            a = a & " AND a.ShopID IN (" & ShopID.ToString & ")"
+            WhereCriteria = WhereCriteria & " AND a.ShopID IN (" & ShopID.ToString & ")"
         End If
 
         If (Trim(MemberIDList) <> "") Then
-            a = a & " AND a.MemberDiscountID IN (" & CleanIDList(MemberIDList) & ")"
+            WhereCriteria = WhereCriteria & " AND a.MemberDiscountID IN (" & CleanIDList(MemberIDList) & ")"
         End If
 
         If (GroupID > 0) Then
@@ -663,7 +663,7 @@ Public Class StReports
         End If
 
         If (StartDate <> "") And (EndDate <> "") Then
-            a = a & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
+            WhereCriteria = WhereCriteria & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
 
         Dim GroupOrdering As String
@@ -690,7 +690,7 @@ Public Class StReports
             End If
         End If
 
-        GroupingByReport(a, ExtraCondition, gSelect, gGroupBy, gOrderBy, objCnn)
+        GroupingByReport(WhereCriteria, ExtraCondition, gSelect, gGroupBy, gOrderBy, objCnn)
         '==========================================================================
 
         grandTotal = 0
@@ -755,7 +755,7 @@ Public Class StReports
     ByVal DisplayGraph As Boolean, _
     ByVal LangID As Integer, ByVal MemberIDList As String, ByVal ProductNameLang As Integer, ByVal objCnn As Odbc.OdbcConnection) As String
 
-        Dim a As String = ""
+        Dim WhereCriteria As String = ""
         Dim ShopCode As String
         Dim ExtraCondition As String = ""
         Dim i As Integer
@@ -786,11 +786,11 @@ Public Class StReports
         End If
 
         If (ShopID > 0) Then
-            a = a & " AND a.ShopID IN (" & ShopID.ToString & ")"
+            WhereCriteria = WhereCriteria & " AND a.ShopID IN (" & ShopID.ToString & ")"
         End If
 
         If (Trim(MemberIDList) <> "") Then
-            a = a & " AND a.MemberDiscountID IN (" & CleanIDList(MemberIDList) & ")"
+            WhereCriteria = WhereCriteria & " AND a.MemberDiscountID IN (" & CleanIDList(MemberIDList) & ")"
         End If
 
         If (GroupID > 0) Then
@@ -802,11 +802,11 @@ Public Class StReports
         End If
 
         If (StartDate <> "") And (EndDate <> "") Then
-            a = a & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
+            WhereCriteria = WhereCriteria & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
 
         If (StartTime <> "") And (EndTime <> "") Then
-            a = a & " AND (TIME_TO_SEC(a.OpenTime) >= TIME_TO_SEC('" & EscapeSQLText(StartTime) & "') AND TIME_TO_SEC(a.OpenTime) <= TIME_TO_SEC('" & EscapeSQLText(EndTime) & "') )"
+            WhereCriteria = WhereCriteria & " AND (TIME_TO_SEC(a.OpenTime) >= TIME_TO_SEC('" & EscapeSQLText(StartTime) & "') AND TIME_TO_SEC(a.OpenTime) <= TIME_TO_SEC('" & EscapeSQLText(EndTime) & "') )"
         End If
 
         Dim GroupOrdering As String
@@ -829,7 +829,7 @@ Public Class StReports
             gGroupBy = "dp.NewProductID,b.OtherFoodName, p.ProductCode,p.ProductName1"
         End If
 
-        GroupingByReport(a, ExtraCondition, gSelect, gGroupBy, gOrderBy, objCnn)
+        GroupingByReport(WhereCriteria, ExtraCondition, gSelect, gGroupBy, gOrderBy, objCnn)
 
         grandTotal = 0
         TotalSale = 0
