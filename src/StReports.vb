@@ -855,9 +855,9 @@ Public Class StReports
         Dim i As Integer
         Dim ZeroShopID As String = ""
         Dim LevelList As DataTable
-        Dim TotalPayAmount As String = ""
+        Dim sqlCmd As String = ""
 
-        TotalPayAmount = ""
+        sqlCmd = ""
 
         If (ShopID = 0) Then
 
@@ -888,13 +888,13 @@ Public Class StReports
         objDB.sqlExecute("create temporary table DummyServiceChargeReport (TransactionID int, ComputerID int, PayAmount decimal(18,4))", objCnn)
         objDB.sqlExecute("ALTER TABLE DummyServiceChargeReport ADD INDEX KeyIndex (TransactionID,ComputerID)", objCnn)
 
-        TotalPayAmount = "select a.TransactionID,a.ComputerID,SUM(b.Amount) As PayAmount From OrderTransaction a, PayDetail b" & _
+        sqlCmd = "select a.TransactionID,a.ComputerID,SUM(b.Amount) As PayAmount From OrderTransaction a, PayDetail b" & _
         " where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID " & crit & _
         " group by a.TransactionID,a.ComputerID"
 
-        objDB.sqlExecute("insert into DummyServiceChargeReport " & TotalPayAmount, objCnn)
+        objDB.sqlExecute("insert into DummyServiceChargeReport " & sqlCmd, objCnn)
 
-        TotalPayAmount = "select b.PayTypeID,c.PayType As PayTypeName,SUM(b.Amount*(a.ServiceCharge+a.ServiceChargeVAT)/d.PayAmount) As ServiceChargePay from OrderTransaction a, PayDetail b" & _
+        sqlCmd = "select b.PayTypeID,c.PayType As PayTypeName,SUM(b.Amount*(a.ServiceCharge+a.ServiceChargeVAT)/d.PayAmount) As ServiceChargePay from OrderTransaction a, PayDetail b" & _
         ", PayType c, DummyServiceChargeReport d" & _
         " where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.PayTypeID=c.TypeID" & _
         " AND a.TransactionID=d.TransactionID AND a.ComputerID=d.ComputerID " & crit & _
@@ -913,7 +913,7 @@ Public Class StReports
         strHTML = strHTML & "<td align=""center"" class=""tdHeader"">%</td>"
         strHTML = strHTML & "</tr>"
 
-        rsSC = objDB.List(TotalPayAmount, objCnn)
+        rsSC = objDB.List(sqlCmd, objCnn)
 
         Dim CurrentBGColor As String
         CurrentBGColor = "smallText"
