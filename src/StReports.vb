@@ -915,8 +915,8 @@ Public Class StReports
 
         rsSC = objDB.List(sqlCmd, objCnn)
 
-        Dim CurrentBGColor As String
-        CurrentBGColor = "smallText"
+        Dim CssClass As String
+        CssClass = "smallText"
         Dim dSumServiceCharge As Double
         dSumServiceCharge = 0
         For i = 0 To rsSC.Rows.Count - 1
@@ -925,16 +925,16 @@ Public Class StReports
 
         For i = 0 To rsSC.Rows.Count - 1
             strHTML = strHTML & "<tr>"
-            strHTML = strHTML & "<td align=""right"" class=""" & CurrentBGColor & """>" & rsSC.Rows(i)("PayTypeName") & "</td>"
-            strHTML = strHTML & "<td class=""" & CurrentBGColor & """ align=""right"">" & Format(rsSC.Rows(i)("ServiceChargePay"), "##,##0.00") & "</td>"
-            strHTML = strHTML & "<td class=""" & CurrentBGColor & """ align=""right"">" & Format((rsSC.Rows(i)("ServiceChargePay") * 100) / dSumServiceCharge, "##,##0.00") & "%</td>"
+            strHTML = strHTML & "<td align=""right"" class=""" & CssClass & """>" & rsSC.Rows(i)("PayTypeName") & "</td>"
+            strHTML = strHTML & "<td class=""" & CssClass & """ align=""right"">" & Format(rsSC.Rows(i)("ServiceChargePay"), "##,##0.00") & "</td>"
+            strHTML = strHTML & "<td class=""" & CssClass & """ align=""right"">" & Format((rsSC.Rows(i)("ServiceChargePay") * 100) / dSumServiceCharge, "##,##0.00") & "%</td>"
             strHTML = strHTML & "</tr>"
         Next
 
         strHTML = strHTML & "<tr bgColor=""" & GrayBGColor & """>"
-        strHTML = strHTML & "<td align=""right"" class=""" & CurrentBGColor & """>" & "Total" & "</td>"
-        strHTML = strHTML & "<td class=""" & CurrentBGColor & """ align=""right"">" & Format(dSumServiceCharge, "##,##0.00") & "</td>"
-        strHTML = strHTML & "<td class=""" & CurrentBGColor & """ align=""right"">" & Format(100, "##,##0.00") & "%</td>"
+        strHTML = strHTML & "<td align=""right"" class=""" & CssClass & """>" & "Total" & "</td>"
+        strHTML = strHTML & "<td class=""" & CssClass & """ align=""right"">" & Format(dSumServiceCharge, "##,##0.00") & "</td>"
+        strHTML = strHTML & "<td class=""" & CssClass & """ align=""right"">" & Format(100, "##,##0.00") & "%</td>"
         strHTML = strHTML & "</tr>"
 
         strHTML = strHTML & "</table>"
