@@ -857,8 +857,6 @@ Public Class StReports
         Dim LevelList As DataTable
         Dim sqlCmd As String = ""
 
-        sqlCmd = ""
-
         If (ShopID = 0) Then
 
             LevelList = getInfo.GetProductLevel(-999, objCnn)
